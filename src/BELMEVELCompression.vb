@@ -1,0 +1,190 @@
+Imports System.IO
+Imports System.IO.Compression
+
+Public Class BELMEVELCompression
+
+    Private Property UseCompression As Boolean
+
+    Public Sub New(ByVal UseCompression As Boolean)
+        Me.UseCompression = UseCompression
+    End Sub
+
+    Public Function CompressString(InputString As String) As Byte()
+
+        Try
+            If InputString.Length < 200 Then
+                UseCompression = False
+            Else
+                UseCompression = True
+            End If
+
+            Dim ms = New MemoryStream()
+            Dim enc As System.Text.Encoding = System.Text.Encoding.Default
+            Dim data = enc.GetBytes(InputString)
+            If UseCompression Then
+                ms.WriteByte(255)
+                BELMEVELCompressionBitWriter.WriteInt32(data.Length, ms)
+                Dim compressedzipStream As New GZipStream(ms, CompressionMode.Compress)
+                compressedzipStream.Write(data, 0, data.Length)
+                compressedzipStream.Close()
+                If ms.ToArray().Length > InputString.Length Then
+                    ms.Close()
+                    ms.Dispose()
+                    ms = New MemoryStream()
+                    ms.WriteByte(0)
+                    BELMEVELCompressionBitWriter.WriteInt32(data.Length, ms)
+                    ms.Write(data, 0, data.Length)
+                    ms.Close()
+                End If
+            Else
+                ms.WriteByte(0)
+                BELMEVELCompressionBitWriter.WriteInt32(data.Length, ms)
+                ms.Write(data, 0, data.Length)
+                ms.Close()
+            End If
+
+            Return ms.ToArray()
+
+        Catch ex As Exception
+            Throw ex
+        End Try
+
+    End Function
+
+    Public Function CompressBytes(InputBytes As Byte()) As Byte()
+
+        Try
+
+            If InputBytes.Length < 200 Then
+                UseCompression = False
+            Else
+                UseCompression = True
+            End If
+
+            Dim ms = New MemoryStream()
+            Dim data As Byte() = InputBytes
+            If UseCompression Then
+                ms.WriteByte(255)
+                BELMEVELCompressionBitWriter.WriteInt32(data.Length, ms)
+                Dim compressedzipStream As New GZipStream(ms, CompressionMode.Compress)
+                compressedzipStream.Write(data, 0, data.Length)
+                compressedzipStream.Close()
+                If ms.ToArray().Length > InputBytes.Length Then
+                    ms.Close()
+                    ms.Dispose()
+                    ms = New MemoryStream()
+                    ms.WriteByte(0)
+                    BELMEVELCompressionBitWriter.WriteInt32(data.Length, ms)
+                    ms.Write(data, 0, data.Length)
+                    ms.Close()
+                End If
+            Else
+                ms.WriteByte(0)
+                BELMEVELCompressionBitWriter.WriteInt32(data.Length, ms)
+                ms.Write(data, 0, data.Length)
+                ms.Close()
+            End If
+            Return ms.ToArray()
+
+        Catch ex As Exception
+            Throw ex
+        End Try
+
+    End Function
+
+    Public Function UncompressString(CompressedBytes As Byte()) As String
+        Try
+
+            Dim ms = New MemoryStream(CompressedBytes)
+            ms.Seek(0, SeekOrigin.Begin)
+            Dim UseCompression As Byte = ms.ReadByte
+            Dim length As Int32 = BELMEVELCompressionBitWriter.ReadInt32(ms) - 1
+
+            If length >= 0 Then
+
+                Dim SYSPROCOMMTEXTBytes As Byte() = Nothing
+                If UseCompression = 255 Then
+                    ReDim SYSPROCOMMTEXTBytes(length)
+
+                    Dim decompressedzipStream As New GZipStream(ms, CompressionMode.Decompress)
+                    decompressedzipStream.Read(SYSPROCOMMTEXTBytes, 0, SYSPROCOMMTEXTBytes.Length)
+                    decompressedzipStream.Close()
+                ElseIf UseCompression = 0 Then
+                    ReDim SYSPROCOMMTEXTBytes(length)
+                    ms.Read(SYSPROCOMMTEXTBytes, 0, length + 1)
+                    ms.Close()
+
+                Else
+                    Throw New Exception("The data block passed to the service is corrupt.")
+                End If
+
+                Dim enc As System.Text.Encoding = System.Text.Encoding.Default
+                Return enc.GetString(SYSPROCOMMTEXTBytes)
+            Else
+                Return String.Empty
+            End If
+
+        Catch ex As Exception
+            Throw ex
+        End Try
+
+    End Function
+
+    Public Function UncompressBytes(CompressedBytes As Byte()) As Byte()
+
+        Try
+
+            Dim ms = New MemoryStream(CompressedBytes)
+            ms.Seek(0, SeekOrigin.Begin)
+            Dim UseCompression As Byte = ms.ReadByte
+            Dim length As Int32 = BELMEVELCompressionBitWriter.ReadInt32(ms) - 1
+
+            If length >= 0 Then
+                Dim SYSPROCOMMTEXTBytes As Byte() = Nothing
+                If UseCompression = 255 Then
+                    ReDim SYSPROCOMMTEXTBytes(length)
+
+                    Dim decompressedzipStream As New GZipStream(ms, CompressionMode.Decompress)
+                    decompressedzipStream.Read(SYSPROCOMMTEXTBytes, 0, SYSPROCOMMTEXTBytes.Length)
+                    decompressedzipStream.Close()
+                ElseIf UseCompression = 0 Then
+                    ReDim SYSPROCOMMTEXTBytes(length)
+                    ms.Read(SYSPROCOMMTEXTBytes, 0, length + 1)
+                    ms.Close()
+
+                Else
+                    Throw New Exception("The data block passed to the service is corrupt.")
+                End If
+
+                Return SYSPROCOMMTEXTBytes
+            Else
+                Return New Byte() {}
+            End If
+
+        Catch ex As Exception
+            Throw ex
+        End Try
+
+    End Function
+
+End Class
+Public Module BELMEVELCompressionBitWriter
+
+
+    Public Function ReadInt32(ByRef stream As System.IO.Stream) As Int32
+
+        ' Allocate a temp buffer
+        Dim tempBuffer As Byte() = New Byte(4) {}
+
+        ' Read some bytes from the stream
+        stream.Read(tempBuffer, 0, 4)
+
+        ' Convert it to an integer
+        Return BitConverter.ToInt32(tempBuffer, 0)
+
+    End Function
+    Public Sub WriteInt32(value As Int32, ByRef stream As System.IO.Stream)
+        stream.Write(BitConverter.GetBytes(value), 0, BitConverter.GetBytes(value).Length)
+    End Sub
+
+End Module
