@@ -476,7 +476,7 @@ Public Class InteropUserControl
          Dim ClientEndpoint1 As New System.ServiceModel.EndpointAddress(New Uri(Me.MainEndPointAddress), New System.ServiceModel.Channels.AddressHeader() {})
          Dim ClientBinding1 As NetTcpBinding = Me.CreateClientBinding()
          ClientBinding1.ReceiveTimeout = System.TimeSpan.FromDays(2)
-         ClientBinding1.ReliableSession.InactivityTimeout = System.TimeSpan.FromHours(10)
+         If ClientBinding1.ReliableSession IsNot Nothing Then ClientBinding1.ReliableSession.InactivityTimeout = System.TimeSpan.FromHours(10)
 
          CurrentDuplexFactory1 = New DuplexChannelFactory(Of ISYSPROCOMMClient)(New InstanceContext(CurrentInstanceContext1), ClientBinding1, ClientEndpoint1)
          CurrentClient1 = CurrentDuplexFactory1.CreateChannel()
@@ -559,7 +559,7 @@ Public Class InteropUserControl
          Dim ClientEndpoint1 As New System.ServiceModel.EndpointAddress(New Uri(Me.MainEndPointAddress), New System.ServiceModel.Channels.AddressHeader() {})
          Dim ClientBinding1 As NetTcpBinding = Me.CreateClientBinding()
          ClientBinding1.ReceiveTimeout = System.TimeSpan.FromDays(2)
-         ClientBinding1.ReliableSession.InactivityTimeout = System.TimeSpan.FromHours(10)
+         If ClientBinding1.ReliableSession IsNot Nothing Then ClientBinding1.ReliableSession.InactivityTimeout = System.TimeSpan.FromHours(10)
 
          CurrentDuplexFactory1 = New DuplexChannelFactory(Of ISYSPROCOMMClient)(New InstanceContext(CurrentInstanceContext1), ClientBinding1, ClientEndpoint1)
          CurrentClient1 = CurrentDuplexFactory1.CreateChannel()
@@ -783,7 +783,7 @@ Public Class InteropUserControl
          Dim ClientEndpoint1 As New System.ServiceModel.EndpointAddress(New Uri(Me.MainEndPointAddress), New System.ServiceModel.Channels.AddressHeader() {})
          Dim ClientBinding1 As NetTcpBinding = Me.CreateClientBinding()
          ClientBinding1.ReceiveTimeout = System.TimeSpan.FromDays(2)
-         ClientBinding1.ReliableSession.InactivityTimeout = System.TimeSpan.FromHours(10)
+         If ClientBinding1.ReliableSession IsNot Nothing Then ClientBinding1.ReliableSession.InactivityTimeout = System.TimeSpan.FromHours(10)
 
          CurrentDuplexFactory1 = New DuplexChannelFactory(Of ISYSPROCOMMClient)(New InstanceContext(CurrentInstanceContext1), ClientBinding1, ClientEndpoint1)
          CurrentClient1 = CurrentDuplexFactory1.CreateChannel()
@@ -873,7 +873,7 @@ Public Class InteropUserControl
          Dim ClientEndpoint1 As New System.ServiceModel.EndpointAddress(New Uri(Me.MainEndPointAddress), New System.ServiceModel.Channels.AddressHeader() {})
          Dim ClientBinding1 As NetTcpBinding = Me.CreateClientBinding()
          ClientBinding1.ReceiveTimeout = System.TimeSpan.FromDays(2)
-         ClientBinding1.ReliableSession.InactivityTimeout = System.TimeSpan.FromHours(10)
+         If ClientBinding1.ReliableSession IsNot Nothing Then ClientBinding1.ReliableSession.InactivityTimeout = System.TimeSpan.FromHours(10)
 
          CurrentDuplexFactory1 = New DuplexChannelFactory(Of ISYSPROCOMMClient)(New InstanceContext(CurrentInstanceContext1), ClientBinding1, ClientEndpoint1)
          CurrentClient1 = CurrentDuplexFactory1.CreateChannel()
@@ -962,10 +962,10 @@ Public Class InteropUserControl
       ReturnValue.Security.Transport.ClientCredentialType = TcpClientCredentialType.None
 
 
-      ReturnValue.ReliableSession.Enabled = Me.ReliableSession
+      If ReturnValue.ReliableSession IsNot Nothing Then ReturnValue.ReliableSession.Enabled = Me.ReliableSession
 
       ReturnValue.ReceiveTimeout = System.TimeSpan.FromSeconds(10)
-      ReturnValue.ReliableSession.InactivityTimeout = System.TimeSpan.FromHours(10)
+      If ReturnValue.ReliableSession IsNot Nothing Then ReturnValue.ReliableSession.InactivityTimeout = System.TimeSpan.FromHours(10)
       ReturnValue.OpenTimeout = System.TimeSpan.FromSeconds(30)
       ReturnValue.CloseTimeout = System.TimeSpan.FromSeconds(30)
       ReturnValue.SendTimeout = System.TimeSpan.FromHours(10)
