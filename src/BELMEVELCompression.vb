@@ -107,7 +107,7 @@ Public Class BELMEVELCompression
                     ReDim SYSPROCOMMTEXTBytes(length)
 
                     Dim decompressedzipStream As New GZipStream(ms, CompressionMode.Decompress)
-                    decompressedzipStream.Read(SYSPROCOMMTEXTBytes, 0, SYSPROCOMMTEXTBytes.Length)
+                    BELMEVELCompressionBitWriter.ReadFully(decompressedzipStream, SYSPROCOMMTEXTBytes)
                     decompressedzipStream.Close()
                 ElseIf UseCompression = 0 Then
                     ReDim SYSPROCOMMTEXTBytes(length)
@@ -145,7 +145,7 @@ Public Class BELMEVELCompression
                     ReDim SYSPROCOMMTEXTBytes(length)
 
                     Dim decompressedzipStream As New GZipStream(ms, CompressionMode.Decompress)
-                    decompressedzipStream.Read(SYSPROCOMMTEXTBytes, 0, SYSPROCOMMTEXTBytes.Length)
+                    BELMEVELCompressionBitWriter.ReadFully(decompressedzipStream, SYSPROCOMMTEXTBytes)
                     decompressedzipStream.Close()
                 ElseIf UseCompression = 0 Then
                     ReDim SYSPROCOMMTEXTBytes(length)
@@ -183,6 +183,17 @@ Public Module BELMEVELCompressionBitWriter
         Return BitConverter.ToInt32(tempBuffer, 0)
 
     End Function
+    Public Sub ReadFully(ByVal stream As System.IO.Stream, ByVal buffer As Byte())
+
+        ' One Read may return fewer bytes than asked for: read until the buffer is full or the stream ends
+        Dim offset As Integer = 0
+        Dim count As Integer = -1
+        While offset < buffer.Length AndAlso count <> 0
+            count = stream.Read(buffer, offset, buffer.Length - offset)
+            offset += count
+        End While
+
+    End Sub
     Public Sub WriteInt32(value As Int32, ByRef stream As System.IO.Stream)
         stream.Write(BitConverter.GetBytes(value), 0, BitConverter.GetBytes(value).Length)
     End Sub

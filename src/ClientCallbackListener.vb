@@ -29,8 +29,7 @@ Public Class ClientCallbackListener
             Me.Parameter1 = Parameter1
             Me.Parameter2 = Parameter2
             Me.Parameter3 = Parameter3
-            If Not String.IsNullOrEmpty(Parameter3) Then ReturnValue = False
-            ReturnValue = True
+            If Not String.IsNullOrEmpty(Parameter3) Then ReturnValue = False Else ReturnValue = True
 
             ClientPingClientCallback(Parameter1)
 
@@ -52,9 +51,8 @@ Public Class ClientCallbackListener
             End If
 
             Me.Parameter3 = Parameter3
+            If Not String.IsNullOrEmpty(Parameter3) Then ReturnValue = False Else ReturnValue = True
             ThreadingEventHandler.Set()
-            If Not String.IsNullOrEmpty(Parameter3) Then ReturnValue = False
-            ReturnValue = True
 
         Catch ex As Exception
             Throw ex
@@ -99,7 +97,7 @@ Public Class ClientCallbackListener
                     Try
                         System.IO.File.WriteAllBytes(ResolveClientPath(ClientDir, Parameter3(i)), WCPCompression.UncompressBytes(Parameter2(i)))
                     Catch ex As Exception
-
+                        Me.Parameter3 = "ERROR: " & ex.Message
                     End Try
                 Next
             ElseIf Parameter4 = "ClientToServer" Then
@@ -122,6 +120,7 @@ Public Class ClientCallbackListener
     End Sub
 
     Public Sub ClientPingClientCallback(Parameter1 As String) Implements ISYSPROCOMMClientCallback.ClientPingClientCallback
+        Dim factory As DuplexChannelFactory(Of ISYSPROCOMMClient) = Nothing
         Try
 
             'CleanUp the CallbackTracking if it was not disposed prior
@@ -164,7 +163,7 @@ Public Class ClientCallbackListener
             Dim callback = New ClientCallbackListener(UseCompression)
             callback.ClientBinding = ClientBinding
             callback.MainEndPointAddress = MainEndPointAddress
-            Dim factory = New DuplexChannelFactory(Of ISYSPROCOMMClient)(New InstanceContext(callback), ClientBinding, serverAddress2)
+            factory = New DuplexChannelFactory(Of ISYSPROCOMMClient)(New InstanceContext(callback), ClientBinding, serverAddress2)
             Dim Client = factory.CreateChannel()
             CType(Client, ICommunicationObject).Open()
             CType(Client, IContextChannel).OperationTimeout = TimeSpan.FromMinutes(1)
@@ -187,6 +186,7 @@ Public Class ClientCallbackListener
 
         Catch ex As Exception
             Parameter3 = "ERROR: " & ex.Message
+            If factory IsNot Nothing Then factory.Abort()
         Finally
 
         End Try

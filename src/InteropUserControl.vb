@@ -219,6 +219,7 @@ Public Class InteropUserControl
    <System.Runtime.InteropServices.ComVisible(True)> _
    Public Function StartBELMEVEL(ByRef Parameter1 As String, ByRef Parameter2 As String, ByRef Parameter3 As String) As Boolean
       Try
+         AwaitingCopy = True
 
          Me.Parameter1 = Parameter1 & "#" & Assembly.GetExecutingAssembly.GetName.Version.ToString
          Me.Parameter2 = Parameter2
@@ -346,7 +347,7 @@ Public Class InteropUserControl
          Parameter3WaitCopy = Parameter3
 
          If (Recorder) Then
-            WriteToFile("WaitCopy", Me.Parameter2, Me.Parameter3)
+            WriteToFile("WaitCopy", Parameter2, Parameter3)
          End If
 
          Dim t As New Thread(AddressOf CallWaitCopy)
@@ -372,7 +373,7 @@ Public Class InteropUserControl
          Parameter3WaitCopy = Parameter3
 
          If (Recorder) Then
-            WriteToFile("WaitCopyW", Me.Parameter2W, Me.Parameter3)
+            WriteToFile("WaitCopyW", Parameter2W, Parameter3)
          End If
 
          Dim t As New Thread(AddressOf CallWaitCopyW)
@@ -420,7 +421,7 @@ Public Class InteropUserControl
             Me.Parameter1 = CurrentInstanceContext1.Parameter1
             Me.Parameter2 = CurrentInstanceContext1.Parameter2
             Me.Parameter3 = CurrentInstanceContext1.Parameter3
-            Me.ReturnValue = True
+            Me.ReturnValue = CurrentInstanceContext1.ReturnValue
          Else
             Me.Parameter3 = Result1
             Me.ReturnValue = False
@@ -502,7 +503,7 @@ Public Class InteropUserControl
             Me.Parameter1 = CurrentInstanceContext1.Parameter1
             Me.Parameter2 = CurrentInstanceContext1.Parameter2
             Me.Parameter3 = CurrentInstanceContext1.Parameter3
-            Me.ReturnValue = True
+            Me.ReturnValue = CurrentInstanceContext1.ReturnValue
          Else
             Me.ReturnValue = False
          End If
@@ -584,7 +585,7 @@ Public Class InteropUserControl
             Me.Parameter1 = CurrentInstanceContext1.Parameter1
             Me.Parameter2W = CurrentInstanceContext1.Parameter2W
             Me.Parameter3 = CurrentInstanceContext1.Parameter3
-            ReturnValue = True
+            ReturnValue = CurrentInstanceContext1.ReturnValue
          Else
             ReturnValue = False
          End If
@@ -658,14 +659,14 @@ Public Class InteropUserControl
          'Change for Linux support
          Me.AwaitingCopy = False
 
-         CurrentClient1.StopBELMEVEL(Me.Parameter1, Compress.CompressString(Me.Parameter2), Me.Parameter3)
+         Dim Stopped As Boolean = CurrentClient1.StopBELMEVEL(Me.Parameter1, Compress.CompressString(Me.Parameter2), Me.Parameter3)
 
          SessionID = Me.Parameter1
 
          Me.Parameter1 = CurrentInstanceContext1.Parameter1
          Me.Parameter2 = CurrentInstanceContext1.Parameter2
          Me.Parameter3 = CurrentInstanceContext1.Parameter3
-         Me.ReturnValue = True
+         Me.ReturnValue = Stopped
 
       Catch ex As Exception
          Me.Parameter1 = Nothing

@@ -84,6 +84,8 @@ Public Class WaitCopyTests
         Assert.True(StandIn.WaitUntil(Function() File.Exists(Sent), 180))
         Assert.Equal("from the server", File.ReadAllText(Sent))
         Assert.False(File.Exists(Path.Combine(Environment.CurrentDirectory, "..", "outside-" & Id)))
+        'The refused name goes back to the server with the next call.
+        Assert.True(StandIn.WaitUntil(Function() StandIn.Lines().Contains("WaitCopy " & Id & " ERROR: The file path is outside the client directory: ../outside-" & Id), 180))
 
         File.WriteAllText(Path.Combine(Environment.CurrentDirectory, "fetched-" & Id), "from the client")
         StandIn.Command("fetch " & Id & " fetched-" & Id)
@@ -121,5 +123,6 @@ Public Class StopTests
         Dim AfterStop = StandIn.Lines().SkipWhile(Function(l) l <> "Stopped " & Id)
         Assert.NotEmpty(AfterStop)
         Assert.DoesNotContain(AfterStop, Function(l) l.StartsWith("WaitCopy " & Id))
+        Assert.False(StandIn.StopSession(Control, Id))
     End Sub
 End Class

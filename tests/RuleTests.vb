@@ -1,4 +1,4 @@
-' The rules that the jobs rest on: the block format, the performance log, the binding's timeouts file and the recorder.
+' The rules that the jobs rest on: the block format, the performance log, the binding's timeouts file, the recorder and the callbacks' results.
 Imports System.IO
 Imports System.Reflection
 Imports System.ServiceModel
@@ -116,5 +116,18 @@ Public Class RecorderTests
         Dim Recorded As String() = File.ReadAllLines("C:\Temp\COMMS\Test1.txt")
         Assert.Equal({"InitServiceEndpoint#_,_#0#_,_#" & StandIn.Address() & "#_,_#20", "TransactW#_,_#1#_,_#41-42-43#_,_#"}, Recorded)
         Assert.Contains(File.ReadAllLines("C:\Temp\COMMS\Test1_Readable.txt"), Function(l) l.StartsWith("TransactW#_,_#") AndAlso l.EndsWith("#_,_#ABC#_,_#"))
+    End Sub
+End Class
+
+<Collection("Alone")>
+Public Class CallbackTests
+    <Fact>
+    Public Sub ACallbackWithAnErrorTextGivesFalse()
+        Dim Started As New ClientCallbackListener(True)
+        Started.ClientStartBELMEVELCallback("session", "", "ERROR - refused")
+        Assert.False(Started.ReturnValue)
+        Dim Transacted As New ClientCallbackListener(True)
+        Transacted.ClientTransactCallback("session", New BELMEVELCompression(True).CompressString("reply"), "ERROR - refused")
+        Assert.False(Transacted.ReturnValue)
     End Sub
 End Class
