@@ -148,6 +148,9 @@ Public Class StandInServer
         Dim Host As New ServiceHost(Server, BaseAddress)
         Host.AddServiceEndpoint(GetType(ISYSPROCOMMClient), Binding, "Client")
         Host.AddServiceEndpoint(GetType(ISYSPROCOMMSettings), Binding, "Settings")
+        'Mono's host takes no new channel while ten are open; the control keeps one open for each session.
+        Host.Description.Behaviors.Add(New Description.ServiceThrottlingBehavior With {
+            .MaxConcurrentCalls = 1000, .MaxConcurrentSessions = 1000, .MaxConcurrentInstances = 1000})
         Host.Open()
         Console.WriteLine("Listening on " & BaseAddress.ToString() & "Client")
         'Copy jobs come from the console; the end of its input ends the stand-in.
