@@ -136,6 +136,8 @@ Public Class StandInServer
     End Sub
 
     Public Shared Sub Main(ByVal Args As String())
+        'Each open session holds a pool thread; Mono adds threads slowly while the CPU is busy.
+        Threading.ThreadPool.SetMinThreads(200, 200)
         Dim Server As New StandInServer(If(Args.Length > 1, Integer.Parse(Args(1)), 60))
         Dim Binding As New NetTcpBinding(SecurityMode.None)
         Binding.MaxReceivedMessageSize = Int32.MaxValue

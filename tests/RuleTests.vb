@@ -107,11 +107,13 @@ Public Class RecorderTests
         Dim Control As Object = CreateObject("RenneNo.InteropUserControl")
         File.WriteAllText("C:\Temp\RecordCOMMS.txt", "")
         Try
+            StandIn.Turn()
             Assert.StartsWith("ACKNOWLEDGED#", Control.InitServiceEndpoint(StandIn.Address(), "20"))
         Finally
             File.Delete("C:\Temp\RecordCOMMS.txt")
         End Try
         Dim Parameter1 As String = Id, Parameter2W As Byte() = {65, 66, 67}, Parameter3 As String = ""
+        StandIn.Turn()
         Assert.True(Control.TransactW(Parameter1, Parameter2W, Parameter3), Parameter3)
         Dim Recorded As String() = File.ReadAllLines("C:\Temp\COMMS\Test1.txt")
         Assert.Equal({"InitServiceEndpoint#_,_#0#_,_#" & StandIn.Address() & "#_,_#20", "TransactW#_,_#1#_,_#41-42-43#_,_#"}, Recorded)

@@ -11,6 +11,9 @@ Public Module StandIn
     Private Port As Integer
     'ClientCallbackListener's keep-alive dictionaries are plain Dictionary objects: sessions start and stop in turn.
     Private ReadOnly SessionTurn As New Object
+    'Mono's net.tcp host loses or crashes on connections that arrive together: the calls that open them start in turn.
+    Private ReadOnly CallTurn As New Object
+    Private LastCall As DateTime = DateTime.MinValue
     Public ReadOnly SharedSession As New Lazy(Of String)(Function() StartSession(Connect(), "shared"))
 
     Public Function FreePort() As Integer
@@ -21,6 +24,8 @@ Public Module StandIn
     End Function
 
     Private Function StartServer() As Process
+        'Each open duplex channel of the control holds a pool thread; Mono adds threads slowly while the CPU is busy.
+        Threading.ThreadPool.SetMinThreads(200, 200)
         Directory.CreateDirectory(WorkFolder)
         Port = FreePort()
         Dim Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandInServer.exe")
@@ -66,8 +71,18 @@ Public Module StandIn
         Return True
     End Function
 
+    Public Sub Turn()
+        Dim Unused As Process = Server.Value
+        SyncLock CallTurn
+            Dim Wait As TimeSpan = LastCall.AddSeconds(5) - DateTime.Now
+            If Wait > TimeSpan.Zero Then Threading.Thread.Sleep(Wait)
+            LastCall = DateTime.Now
+        End SyncLock
+    End Sub
+
     Public Function Connect() As Object
         Dim Control As Object = CreateObject("RenneNo.InteropUserControl")
+        Turn()
         Dim Acknowledgement As String = Control.InitServiceEndpoint(Address(), "20")
         Assert.StartsWith("ACKNOWLEDGED#", Acknowledgement)
         Return Control
@@ -76,6 +91,7 @@ Public Module StandIn
     Public Function StartSession(ByVal Control As Object, ByVal OperatorName As String) As String
         Dim Parameter1 As String = OperatorName, Parameter2 As String = "", Parameter3 As String = ""
         SyncLock SessionTurn
+            Turn()
             Assert.True(Control.StartBELMEVEL(Parameter1, Parameter2, Parameter3), Parameter3)
         End SyncLock
         Return Parameter1
@@ -84,6 +100,7 @@ Public Module StandIn
     Public Function StopSession(ByVal Control As Object, ByVal Id As String) As Boolean
         Dim Parameter1 As String = Id, Parameter2 As String = "", Parameter3 As String = ""
         SyncLock SessionTurn
+            Turn()
             Return Control.StopBELMEVEL(Parameter1, Parameter2, Parameter3)
         End SyncLock
     End Function
