@@ -52,7 +52,7 @@ Public Class InteropUserControl
       Dim ReturnValue As String
       Dim InitAcknowledgement As String = String.Empty
       Dim cf As Object = Nothing
-      Dim CurrentDuplexFactory1 As ISYSPROCOMMClient = Nothing
+      Dim CurrentClient1 As ISYSPROCOMMClient = Nothing
 
       Try
 
@@ -83,16 +83,16 @@ Public Class InteropUserControl
 
          cf = New DuplexChannelFactory(Of ISYSPROCOMMClient)(New ClientCallbackListener(Me.UseCompression, False), ClientBinding1, ClientEndpoint1)
 
-         CurrentDuplexFactory1 = cf.CreateChannel()
+         CurrentClient1 = cf.CreateChannel()
 
          Try
-            CType(CurrentDuplexFactory1, IContextChannel).Open()
+            CType(CurrentClient1, IContextChannel).Open()
          Catch ex As Exception
             Throw New ArgumentException("openfailed")
          End Try
 
-         CType(CurrentDuplexFactory1, IContextChannel).OperationTimeout = System.TimeSpan.FromSeconds(InitTimeOut)
-         InitAcknowledgement = CurrentDuplexFactory1.InitServerCommunication()
+         CType(CurrentClient1, IContextChannel).OperationTimeout = System.TimeSpan.FromSeconds(InitTimeOut)
+         InitAcknowledgement = CurrentClient1.InitServerCommunication()
 
          ReturnValue = InitAcknowledgement & "#" & Assembly.GetExecutingAssembly.GetName.Version.ToString
 
@@ -100,18 +100,18 @@ Public Class InteropUserControl
          ReturnValue = "ERROR - " & ex.Message
       Finally
          Try
-            If (CurrentDuplexFactory1 IsNot Nothing) Then
-               If (CType(CurrentDuplexFactory1, IContextChannel).State = CommunicationState.Opened) Then
+            If (CurrentClient1 IsNot Nothing) Then
+               If (CType(CurrentClient1, IContextChannel).State = CommunicationState.Opened) Then
                   Try
-                     CType(CurrentDuplexFactory1, IContextChannel).Close()
+                     CType(CurrentClient1, IContextChannel).Close()
                   Catch ex As Exception
-                     CType(CurrentDuplexFactory1, IContextChannel).Abort()
+                     CType(CurrentClient1, IContextChannel).Abort()
                   End Try
                Else
-                  CType(CurrentDuplexFactory1, IContextChannel).Abort()
+                  CType(CurrentClient1, IContextChannel).Abort()
                End If
 
-               CurrentDuplexFactory1 = Nothing
+               CurrentClient1 = Nothing
             End If
 
             If (cf IsNot Nothing) Then
@@ -140,9 +140,9 @@ Public Class InteropUserControl
    Public Function RetrieveCurrentSubscribers(ByVal ServiceEndpoint As String, ByVal ServiceParamters As String) As String
 
       Dim ReturnValue As String
-      Dim InitAcknowledgement As String = String.Empty
+      Dim Subscribers As String = String.Empty
       Dim cf As Object = Nothing
-      Dim CurrentDuplexFactory1 As ISYSPROCOMMClient = Nothing
+      Dim CurrentClient1 As ISYSPROCOMMClient = Nothing
 
       Try
 
@@ -164,34 +164,34 @@ Public Class InteropUserControl
 
          cf = New DuplexChannelFactory(Of ISYSPROCOMMClient)(New ClientCallbackListener(Me.UseCompression, False), ClientBinding1, ClientEndpoint1)
 
-         CurrentDuplexFactory1 = cf.CreateChannel()
+         CurrentClient1 = cf.CreateChannel()
          Try
-            CType(CurrentDuplexFactory1, IContextChannel).Open()
+            CType(CurrentClient1, IContextChannel).Open()
          Catch ex As Exception
             Throw New ArgumentException("openfailed")
          End Try
 
-         CType(CurrentDuplexFactory1, IContextChannel).OperationTimeout = System.TimeSpan.FromSeconds(InitTimeOut)
-         InitAcknowledgement = CurrentDuplexFactory1.RetrieveCurrentSubscribers()
+         CType(CurrentClient1, IContextChannel).OperationTimeout = System.TimeSpan.FromSeconds(InitTimeOut)
+         Subscribers = CurrentClient1.RetrieveCurrentSubscribers()
 
-         ReturnValue = InitAcknowledgement
+         ReturnValue = Subscribers
 
       Catch ex As Exception
          ReturnValue = "ERROR - " & ex.Message
       Finally
          Try
-            If (CurrentDuplexFactory1 IsNot Nothing) Then
-               If (CType(CurrentDuplexFactory1, IContextChannel).State = CommunicationState.Opened) Then
+            If (CurrentClient1 IsNot Nothing) Then
+               If (CType(CurrentClient1, IContextChannel).State = CommunicationState.Opened) Then
                   Try
-                     CType(CurrentDuplexFactory1, IContextChannel).Close()
+                     CType(CurrentClient1, IContextChannel).Close()
                   Catch ex As Exception
-                     CType(CurrentDuplexFactory1, IContextChannel).Abort()
+                     CType(CurrentClient1, IContextChannel).Abort()
                   End Try
                Else
-                  CType(CurrentDuplexFactory1, IContextChannel).Abort()
+                  CType(CurrentClient1, IContextChannel).Abort()
                End If
 
-               CurrentDuplexFactory1 = Nothing
+               CurrentClient1 = Nothing
             End If
 
             If (cf IsNot Nothing) Then
@@ -993,7 +993,7 @@ Public Class InteropUserControl
 
    Private Function GetReliableSession(ByVal ServiceEndpoint As String, ByVal InitTimeOut As Double) As Boolean
 
-      Dim ClientEndpoint1 As Object = Nothing
+      Dim SettingsFactory As Object = Nothing
       Dim CurrentSettings As ISYSPROCOMMSettings = Nothing
       Try
 
@@ -1007,8 +1007,8 @@ Public Class InteropUserControl
          End If
 
          Dim settingEndPoint As New EndpointAddress(New Uri((Me.MainEndPointAddress.Replace("SOAP/Client", "SOAP/Settings"))), New System.ServiceModel.Channels.AddressHeader() {})
-         ClientEndpoint1 = New ChannelFactory(Of ISYSPROCOMMSettings)(ClientBinding1, settingEndPoint)
-         CurrentSettings = ClientEndpoint1.CreateChannel()
+         SettingsFactory = New ChannelFactory(Of ISYSPROCOMMSettings)(ClientBinding1, settingEndPoint)
+         CurrentSettings = SettingsFactory.CreateChannel()
          CType(CurrentSettings, IContextChannel).Open()
          CType(CurrentSettings, IContextChannel).OperationTimeout = System.TimeSpan.FromSeconds(InitTimeOut)
          Dim rSession As String = CurrentSettings.GetSettingValue("reliableSessionValue", String.Empty, String.Empty)
@@ -1035,18 +1035,18 @@ Public Class InteropUserControl
 
                CurrentSettings = Nothing
             End If
-            If Not (ClientEndpoint1 Is Nothing) Then
-               If (ClientEndpoint1.State = CommunicationState.Opened) Then
+            If Not (SettingsFactory Is Nothing) Then
+               If (SettingsFactory.State = CommunicationState.Opened) Then
                   Try
-                     ClientEndpoint1.Close()
+                     SettingsFactory.Close()
                   Catch ex As Exception
-                     ClientEndpoint1.Abort()
+                     SettingsFactory.Abort()
                   End Try
                Else
-                  ClientEndpoint1.Abort()
+                  SettingsFactory.Abort()
                End If
 
-               ClientEndpoint1 = Nothing
+               SettingsFactory = Nothing
             End If
          Catch ex As Exception
 
@@ -1070,7 +1070,7 @@ Public Class InteropUserControl
 
    End Sub
 
-   Private Sub WriteToFile(ByVal CallType As String, ByVal Parameter2W As String, ByVal Parameter3 As String, Optional ByVal WriteReadable As Boolean = True)
+   Private Sub WriteToFile(ByVal CallType As String, ByVal Parameter2 As String, ByVal Parameter3 As String, Optional ByVal WriteReadable As Boolean = True)
       Try
 
          If (Me.RecorderCounter = 0) Then
@@ -1078,13 +1078,13 @@ Public Class InteropUserControl
             System.IO.File.Delete(Me.RecorderFileNameReadable)
          End If
 
-         Dim writeCall As String = CallType & "#_,_#" & Me.RecorderCounter.ToString() & "#_,_#" & Parameter2W & "#_,_#" & Parameter3
+         Dim writeCall As String = CallType & "#_,_#" & Me.RecorderCounter.ToString() & "#_,_#" & Parameter2 & "#_,_#" & Parameter3
          Dim writeCallArray() As String = New String() {writeCall}
          IO.File.AppendAllLines(Me.RecorderFileName, writeCallArray)
 
 
          If (WriteReadable) Then
-            Dim writeCallReadable As String = CallType & "#_,_#" & Me.RecorderCounter.ToString() & "#_,_#" & Parameter2W & "#_,_#" & Parameter3
+            Dim writeCallReadable As String = CallType & "#_,_#" & Me.RecorderCounter.ToString() & "#_,_#" & Parameter2 & "#_,_#" & Parameter3
             Dim writeCallArrayReadable() As String = New String() {writeCallReadable}
             IO.File.AppendAllLines(Me.RecorderFileNameReadable, writeCallArrayReadable)
          End If
