@@ -19,8 +19,7 @@ Public Class BELMEVELCompression
             End If
 
             Dim ms = New MemoryStream()
-            Dim enc As System.Text.Encoding = System.Text.Encoding.Default
-            Dim data = enc.GetBytes(InputString)
+            Dim data = System.Text.Encoding.Default.GetBytes(InputString)
             If UseCompression Then
                 ms.WriteByte(255)
                 BELMEVELCompressionBitWriter.WriteInt32(data.Length, ms)
@@ -62,26 +61,25 @@ Public Class BELMEVELCompression
             End If
 
             Dim ms = New MemoryStream()
-            Dim data As Byte() = InputBytes
             If UseCompression Then
                 ms.WriteByte(255)
-                BELMEVELCompressionBitWriter.WriteInt32(data.Length, ms)
+                BELMEVELCompressionBitWriter.WriteInt32(InputBytes.Length, ms)
                 Dim compressedzipStream As New GZipStream(ms, CompressionMode.Compress)
-                compressedzipStream.Write(data, 0, data.Length)
+                compressedzipStream.Write(InputBytes, 0, InputBytes.Length)
                 compressedzipStream.Close()
                 If ms.ToArray().Length > InputBytes.Length Then
                     ms.Close()
                     ms.Dispose()
                     ms = New MemoryStream()
                     ms.WriteByte(0)
-                    BELMEVELCompressionBitWriter.WriteInt32(data.Length, ms)
-                    ms.Write(data, 0, data.Length)
+                    BELMEVELCompressionBitWriter.WriteInt32(InputBytes.Length, ms)
+                    ms.Write(InputBytes, 0, InputBytes.Length)
                     ms.Close()
                 End If
             Else
                 ms.WriteByte(0)
-                BELMEVELCompressionBitWriter.WriteInt32(data.Length, ms)
-                ms.Write(data, 0, data.Length)
+                BELMEVELCompressionBitWriter.WriteInt32(InputBytes.Length, ms)
+                ms.Write(InputBytes, 0, InputBytes.Length)
                 ms.Close()
             End If
             Return ms.ToArray()
@@ -118,8 +116,7 @@ Public Class BELMEVELCompression
                     Throw New Exception("The data block passed to the service is corrupt.")
                 End If
 
-                Dim enc As System.Text.Encoding = System.Text.Encoding.Default
-                Return enc.GetString(SYSPROCOMMTEXTBytes)
+                Return System.Text.Encoding.Default.GetString(SYSPROCOMMTEXTBytes)
             Else
                 Return String.Empty
             End If
@@ -174,7 +171,7 @@ Public Module BELMEVELCompressionBitWriter
     Public Function ReadInt32(ByRef stream As System.IO.Stream) As Int32
 
         ' Allocate a temp buffer
-        Dim tempBuffer As Byte() = New Byte(4) {}
+        Dim tempBuffer As Byte() = New Byte(3) {}
 
         ' Read some bytes from the stream
         stream.Read(tempBuffer, 0, 4)

@@ -29,7 +29,7 @@ Public Class ClientCallbackListener
             Me.Parameter1 = Parameter1
             Me.Parameter2 = Parameter2
             Me.Parameter3 = Parameter3
-            If Not String.IsNullOrEmpty(Parameter3) Then ReturnValue = False Else ReturnValue = True
+            ReturnValue = String.IsNullOrEmpty(Parameter3)
 
             ClientPingClientCallback(Parameter1)
 
@@ -51,7 +51,7 @@ Public Class ClientCallbackListener
             End If
 
             Me.Parameter3 = Parameter3
-            If Not String.IsNullOrEmpty(Parameter3) Then ReturnValue = False Else ReturnValue = True
+            ReturnValue = String.IsNullOrEmpty(Parameter3)
             ThreadingEventHandler.Set()
 
         Catch ex As Exception
@@ -169,7 +169,7 @@ Public Class ClientCallbackListener
             CType(Client, IContextChannel).OperationTimeout = TimeSpan.FromMinutes(1)
 
 
-            Dim CallBackPing As String = Client.PingClient(Parameter1)
+            Client.PingClient(Parameter1)
 
             If ChannelFac_Old Is Nothing Then ChannelFac_Old = New Dictionary(Of String, ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMClient))
             If Not ChannelFac_Old.ContainsKey(Parameter1) Then

@@ -248,7 +248,6 @@ Public Class InteropUserControl
 
    <System.Runtime.InteropServices.ComVisible(True)> _
    Public Function StopBELMEVEL(ByRef Parameter1 As String, ByRef Parameter2 As String, ByRef Parameter3 As String) As Boolean
-      Dim CurrentDuplexFactory1 As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMClient) = Nothing
       Try
 
          Me.Parameter1 = Parameter1
@@ -282,7 +281,6 @@ Public Class InteropUserControl
 
    <System.Runtime.InteropServices.ComVisible(True)> _
    Public Function Transact(ByRef Parameter1 As String, ByRef Parameter2 As String, ByRef Parameter3 As String) As Boolean
-      Dim CurrentDuplexFactory1 As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMClient) = Nothing
       Try
          Me.Parameter1 = Parameter1
          Me.Parameter2 = Parameter2
@@ -307,8 +305,6 @@ Public Class InteropUserControl
 
    <System.Runtime.InteropServices.ComVisible(True)> _
    Public Function TransactW(ByRef Parameter1W As String, ByRef Parameter2W() As Byte, ByRef Parameter3W As String) As Boolean
-      Dim CurrentDuplexFactory1 As System.ServiceModel.DuplexChannelFactory(Of ISYSPROCOMMClient) = Nothing
-
       Try
          Parameter1 = Parameter1W
          Me.Parameter2W = Parameter2W
