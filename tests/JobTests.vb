@@ -1,5 +1,4 @@
-' One test a job of InteropUserControl, through the stand-in server. On Mono each call takes about a minute,
-' so the classes run side by side.
+' One test a job of InteropUserControl, through the stand-in server. On Mono each call takes about a minute.
 Imports System.IO
 Imports Xunit
 
@@ -7,7 +6,6 @@ Public Class ConnectTests
     <Fact>
     Public Sub ConnectAnswersAcknowledgementAndVersion()
         Dim Control As Object = CreateObject("RenneNo.InteropUserControl")
-        StandIn.Turn()
         Assert.Equal("ACKNOWLEDGED#" & GetType(InteropUserControl).Assembly.GetName().Version.ToString(), Control.InitServiceEndpoint(StandIn.Address(), "20"))
     End Sub
 
@@ -25,7 +23,6 @@ Public Class ListTests
     Public Sub AStartedSessionIsListed()
         Dim Id As String = StandIn.SharedSession.Value
         Dim Control As Object = CreateObject("RenneNo.InteropUserControl")
-        StandIn.Turn()
         Assert.Contains(Id & vbTab & "shared", Control.RetrieveCurrentSubscribers(StandIn.Address(), ""))
     End Sub
 End Class
@@ -39,9 +36,8 @@ Public Class StartTests
 
     <Fact>
     Public Sub AnEmptyOperatorGivesFalseAndTheServersText()
-        Dim Control As Object = StandIn.Connect()
+        Dim Control As Object = StandIn.Connected.Value
         Dim Parameter1 As String = "", Parameter2 As String = "", Parameter3 As String = ""
-        StandIn.Turn()
         Assert.False(Control.StartBELMEVEL(Parameter1, Parameter2, Parameter3))
         Assert.Equal("ERROR - no operator was given", Parameter3)
     End Sub
@@ -51,11 +47,10 @@ Public Class TransactTests
     <Fact>
     Public Sub TheReplyEqualsALargeRequestAndThePerformanceLineIsWritten()
         Dim Id As String = StandIn.SharedSession.Value
-        Dim Control As Object = StandIn.Connect()
+        Dim Control As Object = StandIn.Connected.Value
         Dim Request As String = String.Join(",", Enumerable.Range(0, 15000))
         Assert.True(Request.Length > 65536)
         Dim Parameter1 As String = Id, Parameter2 As String = Request, Parameter3 As String = "optl=1;TransactScreen;" & Request.Length & ";" & Request.Length
-        StandIn.Turn()
         Assert.True(Control.Transact(Parameter1, Parameter2, Parameter3), Parameter3)
         Assert.Equal(Request, Parameter2)
         Dim Log As String = Path.Combine(Path.GetTempPath(), "SYSPROCOMMLog_" & Id & "_Client.txt")
@@ -67,10 +62,9 @@ Public Class TransactWTests
     <Fact>
     Public Sub BytesRoundTrip()
         Dim Id As String = StandIn.SharedSession.Value
-        Dim Control As Object = StandIn.Connect()
+        Dim Control As Object = StandIn.Connected.Value
         Dim Request As Byte() = Enumerable.Range(0, 1000).Select(Function(i) CByte((i * 7) Mod 256)).ToArray()
         Dim Parameter1 As String = Id, Parameter2W As Byte() = Request, Parameter3 As String = ""
-        StandIn.Turn()
         Assert.True(Control.TransactW(Parameter1, Parameter2W, Parameter3), Parameter3)
         Assert.Equal(Request, Parameter2W)
     End Sub
@@ -81,7 +75,6 @@ Public Class WaitCopyTests
     Public Sub SendWritesIntoTheCurrentDirectoryOnlyAndFetchBringsAClientFile()
         Dim Control As Object = StandIn.Connect()
         Dim Id As String = StandIn.StartSession(Control, "copier")
-        StandIn.Turn()
         Assert.True(Control.WaitCopy(Id, "", ""))
         File.WriteAllText(Path.Combine(StandIn.WorkFolder, "sent-" & Id), "from the server")
         File.WriteAllText(Path.Combine(StandIn.WorkFolder, "..", "outside-" & Id), "not for the client")
@@ -107,7 +100,6 @@ Public Class WaitCopyWTests
     Public Sub SendThroughTheByteArrayLoop()
         Dim Control As Object = StandIn.Connect()
         Dim Id As String = StandIn.StartSession(Control, "bytecopier")
-        StandIn.Turn()
         Assert.True(Control.WaitCopyW(Id, New Byte() {}, ""))
         File.WriteAllText(Path.Combine(StandIn.WorkFolder, "sentW-" & Id), "bytes from the server")
         StandIn.Command("send " & Id & " sentW-" & Id)
@@ -123,11 +115,9 @@ Public Class StopTests
     Public Sub AStoppedSessionIsUnlistedAndItsCopyLoopEnds()
         Dim Control As Object = StandIn.Connect()
         Dim Id As String = StandIn.StartSession(Control, "stopper")
-        StandIn.Turn()
         Assert.True(Control.WaitCopy(Id, "", ""))
         Assert.True(StandIn.WaitUntil(Function() StandIn.Lines().Contains("WaitCopy " & Id & " "), 60))
         Assert.True(StandIn.StopSession(Control, Id))
-        StandIn.Turn()
         Assert.DoesNotContain(Id, Control.RetrieveCurrentSubscribers(StandIn.Address(), ""))
         Dim AfterStop = StandIn.Lines().SkipWhile(Function(l) l <> "Stopped " & Id)
         Assert.NotEmpty(AfterStop)

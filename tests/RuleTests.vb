@@ -50,12 +50,6 @@ Public Class CompressionTests
     End Sub
 End Class
 
-'These change what every control in the process does, so they run alone.
-<CollectionDefinition("Alone", DisableParallelization:=True)>
-Public Class AloneCollection
-End Class
-
-<Collection("Alone")>
 Public Class PerformanceLogTests
     Private Shared Function LogOf(ByVal Session As String) As String
         Return Path.Combine(Path.GetTempPath(), "SYSPROCOMMLog_" & Session & "_Client.txt")
@@ -82,7 +76,6 @@ Public Class PerformanceLogTests
     End Sub
 End Class
 
-<Collection("Alone")>
 Public Class BindingTests
     <Fact>
     Public Sub TheTimeoutsFileSetsTheOpenTimeout()
@@ -99,7 +92,6 @@ Public Class BindingTests
     End Sub
 End Class
 
-<Collection("Alone")>
 Public Class RecorderTests
     <Fact>
     Public Sub CallsAreRecordedWhenTheTriggerFileExists()
@@ -107,13 +99,11 @@ Public Class RecorderTests
         Dim Control As Object = CreateObject("RenneNo.InteropUserControl")
         File.WriteAllText("C:\Temp\RecordCOMMS.txt", "")
         Try
-            StandIn.Turn()
             Assert.StartsWith("ACKNOWLEDGED#", Control.InitServiceEndpoint(StandIn.Address(), "20"))
         Finally
             File.Delete("C:\Temp\RecordCOMMS.txt")
         End Try
         Dim Parameter1 As String = Id, Parameter2W As Byte() = {65, 66, 67}, Parameter3 As String = ""
-        StandIn.Turn()
         Assert.True(Control.TransactW(Parameter1, Parameter2W, Parameter3), Parameter3)
         Dim Recorded As String() = File.ReadAllLines("C:\Temp\COMMS\Test1.txt")
         Assert.Equal({"InitServiceEndpoint#_,_#0#_,_#" & StandIn.Address() & "#_,_#20", "TransactW#_,_#1#_,_#41-42-43#_,_#"}, Recorded)
@@ -121,7 +111,6 @@ Public Class RecorderTests
     End Sub
 End Class
 
-<Collection("Alone")>
 Public Class CallbackTests
     <Fact>
     Public Sub ACallbackWithAnErrorTextGivesFalse()

@@ -9,12 +9,9 @@ Public Module StandIn
     Private ReadOnly Output As New List(Of String)
     Private ReadOnly Server As New Lazy(Of Process)(AddressOf StartServer)
     Private Port As Integer
-    'ClientCallbackListener's keep-alive dictionaries are plain Dictionary objects: sessions start and stop in turn.
-    Private ReadOnly SessionTurn As New Object
-    'Mono's net.tcp host loses or crashes on connections that arrive together: the calls that open them start in turn.
-    Private ReadOnly CallTurn As New Object
-    Private LastCall As DateTime = DateTime.MinValue
-    Public ReadOnly SharedSession As New Lazy(Of String)(Function() StartSession(Connect(), "shared"))
+    'One connected control and one session serve the tests that neither copy nor stop.
+    Public ReadOnly Connected As New Lazy(Of Object)(AddressOf Connect)
+    Public ReadOnly SharedSession As New Lazy(Of String)(Function() StartSession(Connected.Value, "shared"))
 
     Public Function FreePort() As Integer
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
@@ -29,7 +26,7 @@ Public Module StandIn
         Directory.CreateDirectory(WorkFolder)
         Port = FreePort()
         Dim Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandInServer.exe")
-        'No keep-alive during the tests: it would ping from the copy loop while other sessions start.
+        'No keep-alive during the tests: a copy loop gets only the jobs that its test sends.
         Dim Info As New ProcessStartInfo("mono", """" & Exe & """ " & Port & " 3600") With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = WorkFolder}
         Dim Started As Process = Process.Start(Info)
@@ -71,18 +68,8 @@ Public Module StandIn
         Return True
     End Function
 
-    Public Sub Turn()
-        Dim Unused As Process = Server.Value
-        SyncLock CallTurn
-            Dim Wait As TimeSpan = LastCall.AddSeconds(5) - DateTime.Now
-            If Wait > TimeSpan.Zero Then Threading.Thread.Sleep(Wait)
-            LastCall = DateTime.Now
-        End SyncLock
-    End Sub
-
     Public Function Connect() As Object
         Dim Control As Object = CreateObject("RenneNo.InteropUserControl")
-        Turn()
         Dim Acknowledgement As String = Control.InitServiceEndpoint(Address(), "20")
         Assert.StartsWith("ACKNOWLEDGED#", Acknowledgement)
         Return Control
@@ -90,19 +77,13 @@ Public Module StandIn
 
     Public Function StartSession(ByVal Control As Object, ByVal OperatorName As String) As String
         Dim Parameter1 As String = OperatorName, Parameter2 As String = "", Parameter3 As String = ""
-        SyncLock SessionTurn
-            Turn()
-            Assert.True(Control.StartBELMEVEL(Parameter1, Parameter2, Parameter3), Parameter3)
-        End SyncLock
+        Assert.True(Control.StartBELMEVEL(Parameter1, Parameter2, Parameter3), Parameter3)
         Return Parameter1
     End Function
 
     Public Function StopSession(ByVal Control As Object, ByVal Id As String) As Boolean
         Dim Parameter1 As String = Id, Parameter2 As String = "", Parameter3 As String = ""
-        SyncLock SessionTurn
-            Turn()
-            Return Control.StopBELMEVEL(Parameter1, Parameter2, Parameter3)
-        End SyncLock
+        Return Control.StopBELMEVEL(Parameter1, Parameter2, Parameter3)
     End Function
 
 End Module
