@@ -148,9 +148,9 @@ Public Class StandInServer
         Binding.ReceiveTimeout = TimeSpan.FromDays(2)
         Dim BaseAddress As New Uri("net.tcp://localhost:" & Integer.Parse(Args(0)) & "/SOAP/")
         Dim Host As New ServiceHost(Server, BaseAddress)
-        Dim Retrying As Channels.CustomBinding = RetryingTcpTransport.Apply(Binding)
-        Host.AddServiceEndpoint(GetType(ISYSPROCOMMClient), Retrying, "Client")
-        Host.AddServiceEndpoint(GetType(ISYSPROCOMMSettings), Retrying, "Settings")
+        Dim OwnAccept As Channels.CustomBinding = OwnAcceptTcpTransport.Apply(Binding)
+        Host.AddServiceEndpoint(GetType(ISYSPROCOMMClient), OwnAccept, "Client")
+        Host.AddServiceEndpoint(GetType(ISYSPROCOMMSettings), OwnAccept, "Settings")
         'Mono's host takes no new channel while ten are open; the control keeps one open for each session.
         Host.Description.Behaviors.Add(New Description.ServiceThrottlingBehavior With {
             .MaxConcurrentCalls = 1000, .MaxConcurrentSessions = 1000, .MaxConcurrentInstances = 1000})
